@@ -155,18 +155,20 @@ Namespace TEX
                         ElseIf saveToken.ImageType = TEXSaveConfigToken.TEXSaveType.bits8 Then
                             writer.Write(Convert.ToInt16(1))
                         End If
-                        ' This is the mip count field that loading skips. The zero after it fills
-                        ' the slot the header reader skips next.
-                        writer.Write(Convert.ToInt16(saveToken.Mipmaps))
+                        ' This is the mip count field that loading skips. An 8-bit file has no mip
+                        ' data after its pixels, so its count is 0. The zero after it fills the
+                        ' slot the header reader skips next.
+                        writer.Write(Convert.ToInt16(If(saveToken.ImageType = TEXSaveConfigToken.TEXSaveType.bits8, 0, saveToken.Mipmaps)))
                         writer.Write(Convert.ToInt16(0))
                         writer.Write(Convert.ToInt32(saveToken.Flags))
                         If saveToken.ImageType = TEXSaveConfigToken.TEXSaveType.bits8 Then
                             ' The number of palette entries depends on the GDI+ 8bpp conversion,
                             ' so it can be fewer than 256.
+                            Dim bmpTmp As System.Drawing.Bitmap = bmp
                             bmp = bmp.Clone(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.PixelFormat.Format8bppIndexed)
+                            bmpTmp.Dispose()
                             Dim bmpPal As ColorPalette = bmp.Palette
                             Dim i, xbmpPal, total256Colors As Integer
-                            Dim bmpTmp As System.Drawing.Bitmap
                             Dim x, y, colorIndex As Integer
                             For i = 0 To bmpPal.Entries.Count() - 1
                                 writer.Write(Convert.ToByte(bmp.Palette.Entries(i).B))
@@ -178,16 +180,17 @@ Namespace TEX
                             total256Colors = 256 - bmpPal.Entries.Count()
                             ' The padding repeats entries from the start of the palette until the
                             ' block holds 256 entries. For example, 200 entries get entries 0 to
-                            ' 55 written again.
+                            ' 55 written again, and 100 entries go round twice, then 0 to 55.
                             For xbmpPal = 0 To total256Colors - 1
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal).B))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal).G))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal).R))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal).A))
+                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).B))
+                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).G))
+                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).R))
+                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).A))
                             Next
                             ' Going back to 32bpp lets GetPixel return colors that can be matched
                             ' against the palette entries.
                             bmpTmp = bmp.Clone(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+                            bmp.Dispose()
                             bmp = bmpTmp
                             For y = 0 To bmp.Height - 1
                                 For x = 0 To bmp.Width - 1
@@ -217,8 +220,8 @@ Namespace TEX
                                     End If
                                 Next
                             Next
-                            ' Mip levels are written only in this branch. An 8-bit file carries
-                            ' the mip count in its header but has no mip data after its pixels.
+                            ' Mip levels are written only in this branch. An 8-bit file has no mip
+                            ' data after its pixels, and its header gives a mip count of 0.
                             Dim mips As Integer
                             Dim bmpMipWidth As Integer = bmp.Width
                             Dim bmpMipHeight As Integer = bmp.Height
@@ -246,6 +249,7 @@ Namespace TEX
                                             End If
                                         Next
                                     Next
+                                    bmpMip.Dispose()
                                 Next
                             End If
                         End If
@@ -253,6 +257,7 @@ Namespace TEX
                     texStream.Flush()
                     bitmapByte = texStream.ToArray()
                 End Using
+                bmp.Dispose()
             End Using
             output.Write(bitmapByte, 0, bitmapByte.Length)
         End Sub
