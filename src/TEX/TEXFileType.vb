@@ -20,26 +20,26 @@ Namespace TEX
             Dim blue, green, red, alpha As Byte
             Dim teximg As System.IO.BinaryReader = New System.IO.BinaryReader(input)
             Try
-                Dim fheight As UShort = teximg.ReadUInt16
                 Dim fwidth As UShort = teximg.ReadUInt16
+                Dim fheight As UShort = teximg.ReadUInt16
                 Dim ftype As UShort = teximg.ReadUInt16
                 ' These two 16-bit fields and the 32-bit field after them are read only to move
                 ' past the 14-byte header. Saving puts the mip count, a zero and the flags in
                 ' these places.
-                Dim tmpheight As UShort = teximg.ReadUInt16
-                Dim tmpwidth As UShort = teximg.ReadUInt16
-                Dim mips As UInteger = teximg.ReadUInt32
+                Dim mipCount As UShort = teximg.ReadUInt16
+                Dim reserved As UShort = teximg.ReadUInt16
+                Dim flags As UInteger = teximg.ReadUInt32
                 Dim imgPalette As New List(Of System.Drawing.Color)
                 Dim dataBytes As Long = 0
                 If (ftype = 1) Or (ftype = 14) Then
                     ' The palette block is 256 entries of 4 bytes each, which gives the 1024. For
                     ' example, a 64x32 palette image needs 1024 + 2048 = 3072 bytes after the
                     ' header.
-                    dataBytes = 1024L + CLng(fheight) * CLng(fwidth)
+                    dataBytes = 1024L + CLng(fwidth) * CLng(fheight)
                 ElseIf ftype = 17 Then
-                    dataBytes = CLng(fheight) * CLng(fwidth) * 3L
+                    dataBytes = CLng(fwidth) * CLng(fheight) * 3L
                 ElseIf ftype = 18 Then
-                    dataBytes = CLng(fheight) * CLng(fwidth) * 4L
+                    dataBytes = CLng(fwidth) * CLng(fheight) * 4L
                 End If
                 ' The size check only runs on seekable streams. Types 15 and 16, and any unknown
                 ' type, leave dataBytes at 0 and pass the check.
@@ -48,7 +48,7 @@ Namespace TEX
                 End If
                 ' The first header field becomes the bitmap width and the second its height.
                 ' Saving writes width first, so a saved file loads at the same size.
-                img = New Bitmap(fheight, fwidth)
+                img = New Bitmap(fwidth, fheight)
                 If (ftype = 1) Or (ftype = 14) Then
                     'READING THE PALATTE
                     For i As Integer = 1 To 256
@@ -60,8 +60,8 @@ Namespace TEX
                         alpha = teximg.ReadByte
                         imgPalette.Add(Color.FromArgb(alpha, red, green, blue))
                     Next
-                    For y As Integer = 0 To (fwidth - 1)
-                        For x As Integer = 0 To (fheight - 1)
+                    For y As Integer = 0 To (fheight - 1)
+                        For x As Integer = 0 To (fwidth - 1)
                             ' ReadByte returns 0 to 255, so the index always falls inside the
                             ' 256-entry palette.
                             img.SetPixel(x, y, imgPalette(teximg.ReadByte))
@@ -70,8 +70,8 @@ Namespace TEX
                 ElseIf (ftype = 15) Or (ftype = 16) Then
                     Throw New Exception("MC TEX Images are not supported!")
                 ElseIf ftype = 17 Then
-                    For y As Integer = 0 To (fwidth - 1)
-                        For x As Integer = 0 To (fheight - 1)
+                    For y As Integer = 0 To (fheight - 1)
+                        For x As Integer = 0 To (fwidth - 1)
                             Dim r24, g24, b24 As Byte
                             Dim a24 As Byte = 255
                             r24 = teximg.ReadByte
@@ -81,8 +81,8 @@ Namespace TEX
                         Next
                     Next
                 ElseIf ftype = 18 Then
-                    For y As Integer = 0 To (fwidth - 1)
-                        For x As Integer = 0 To (fheight - 1)
+                    For y As Integer = 0 To (fheight - 1)
+                        For x As Integer = 0 To (fwidth - 1)
                             Dim r32, g32, b32, a32 As Byte
                             r32 = teximg.ReadByte
                             g32 = teximg.ReadByte
