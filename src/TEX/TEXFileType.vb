@@ -94,7 +94,7 @@ Namespace TEX
                 End If
             Finally
                 ' Disposing the BinaryReader also closes the input stream.
-                If (Not (teximg) Is Nothing) Then
+                If teximg IsNot Nothing Then
                     teximg.Dispose()
                 End If
             End Try
@@ -110,7 +110,7 @@ Namespace TEX
         Public Shared Function ResizeImage(image As Image, size As Size, Optional preserveAspectRatio As Boolean = True) As Image
             Dim newWidth As Integer
             Dim newHeight As Integer
-            If (preserveAspectRatio) Then
+            If preserveAspectRatio Then
                 Dim originalWidth As Integer = image.Width
                 Dim originalHeight As Integer = image.Height
                 Dim percentWidth As Single = CSng(size.Width) / CSng(originalWidth)
@@ -118,8 +118,8 @@ Namespace TEX
                 ' The smaller ratio keeps both sides inside size. For example, 200x100 fitted to
                 ' 50x50 gives ratios 0.25 and 0.5, so the result is 50x25.
                 Dim percent As Single = If(percentHeight < percentWidth, percentHeight, percentWidth)
-                newWidth = CInt((originalWidth * percent))
-                newHeight = CInt((originalHeight * percent))
+                newWidth = CInt(originalWidth * percent)
+                newHeight = CInt(originalHeight * percent)
             Else
                 newWidth = size.Width
                 newHeight = size.Height
@@ -160,7 +160,7 @@ Namespace TEX
                         ' slot the header reader skips next.
                         writer.Write(Convert.ToInt16(If(saveToken.ImageType = TEXSaveConfigToken.TEXSaveType.bits8, 0, saveToken.Mipmaps)))
                         writer.Write(Convert.ToInt16(0))
-                        writer.Write(Convert.ToInt32(saveToken.Flags))
+                        writer.Write(saveToken.Flags)
                         If saveToken.ImageType = TEXSaveConfigToken.TEXSaveType.bits8 Then
                             ' The number of palette entries depends on the GDI+ 8bpp conversion,
                             ' so it can be fewer than 256.
@@ -171,10 +171,10 @@ Namespace TEX
                             Dim i, xbmpPal, total256Colors As Integer
                             Dim x, y, colorIndex As Integer
                             For i = 0 To bmpPal.Entries.Count() - 1
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(i).B))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(i).G))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(i).R))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(i).A))
+                                writer.Write(bmp.Palette.Entries(i).B)
+                                writer.Write(bmp.Palette.Entries(i).G)
+                                writer.Write(bmp.Palette.Entries(i).R)
+                                writer.Write(bmp.Palette.Entries(i).A)
                             Next
                             'Pad the palette up to 256 colors
                             total256Colors = 256 - bmpPal.Entries.Count()
@@ -182,10 +182,10 @@ Namespace TEX
                             ' block holds 256 entries. For example, 200 entries get entries 0 to
                             ' 55 written again, and 100 entries go round twice, then 0 to 55.
                             For xbmpPal = 0 To total256Colors - 1
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).B))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).G))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).R))
-                                writer.Write(Convert.ToByte(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).A))
+                                writer.Write(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).B)
+                                writer.Write(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).G)
+                                writer.Write(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).R)
+                                writer.Write(bmp.Palette.Entries(xbmpPal Mod bmpPal.Entries.Count()).A)
                             Next
                             ' Going back to 32bpp lets GetPixel return colors that can be matched
                             ' against the palette entries.
@@ -212,11 +212,11 @@ Namespace TEX
                             For y = 0 To bmp.Height - 1
                                 For x = 0 To bmp.Width - 1
                                     bmpPixelColor = bmp.GetPixel(x, y)
-                                    writer.Write(Convert.ToByte(bmpPixelColor.R))
-                                    writer.Write(Convert.ToByte(bmpPixelColor.G))
-                                    writer.Write(Convert.ToByte(bmpPixelColor.B))
+                                    writer.Write(bmpPixelColor.R)
+                                    writer.Write(bmpPixelColor.G)
+                                    writer.Write(bmpPixelColor.B)
                                     If saveToken.ImageType = TEXSaveConfigToken.TEXSaveType.bits32 Then
-                                        writer.Write(Convert.ToByte(bmpPixelColor.A))
+                                        writer.Write(bmpPixelColor.A)
                                     End If
                                 Next
                             Next
@@ -241,11 +241,11 @@ Namespace TEX
                                     For ny = 0 To bmpMip.Height - 1
                                         For nx = 0 To bmpMip.Width - 1
                                             bmpPixelMipColor = bmpMip.GetPixel(nx, ny)
-                                            writer.Write(Convert.ToByte(bmpPixelMipColor.R))
-                                            writer.Write(Convert.ToByte(bmpPixelMipColor.G))
-                                            writer.Write(Convert.ToByte(bmpPixelMipColor.B))
+                                            writer.Write(bmpPixelMipColor.R)
+                                            writer.Write(bmpPixelMipColor.G)
+                                            writer.Write(bmpPixelMipColor.B)
                                             If saveToken.ImageType = TEXSaveConfigToken.TEXSaveType.bits32 Then
-                                                writer.Write(Convert.ToByte(bmpPixelMipColor.A))
+                                                writer.Write(bmpPixelMipColor.A)
                                             End If
                                         Next
                                     Next
